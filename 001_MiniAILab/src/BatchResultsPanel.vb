@@ -46,6 +46,9 @@ Friend NotInheritable Class BatchResultsPanel
             .AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
             .DefaultCellStyle = New DataGridViewCellStyle() With {.BackColor = Theme.Surface, .ForeColor = Theme.Ink, .SelectionBackColor = Theme.Field, .SelectionForeColor = Theme.Cyan, .Padding = New Padding(5, 0, 5, 0)}
             .ColumnHeadersDefaultCellStyle = New DataGridViewCellStyle() With {.BackColor = Theme.Field, .ForeColor = Theme.Muted, .Padding = New Padding(5, 0, 5, 0)}
+            ' Mono paints cells only with a font of their style's own; Windows takes the grid's.
+            .ColumnHeadersDefaultCellStyle.Font = .Font
+            .DefaultCellStyle.Font = .Font
             .DefaultCellStyle.WrapMode = DataGridViewTriState.True
             .DefaultCellStyle.Alignment = DataGridViewContentAlignment.TopLeft
             .Columns.Add("word", "Begriff")

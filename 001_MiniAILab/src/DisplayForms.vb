@@ -61,6 +61,8 @@ Friend NotInheritable Class HelpForm
         closeButton.FlatAppearance.BorderColor = Theme.Ink
         AddHandler closeButton.Click, Sub(sender As Object, e As EventArgs) Me.Close()
         Controls.Add(closeButton)
+        ' Added after the filling browser, the button would lie beneath it.
+        closeButton.BringToFront()
     End Sub
 
     Private Sub GuideNavigating(sender As Object, e As WebBrowserNavigatingEventArgs)

@@ -836,7 +836,7 @@ Public NotInheritable Class MainForm
 
     Private Sub ShowHelp(sender As Object, e As EventArgs)
         If _helpWindow Is Nothing OrElse _helpWindow.IsDisposed Then
-            _helpWindow = New HelpForm(Nothing)
+            _helpWindow = New HelpForm()
             _helpWindow.Show(Me)
             Return
         End If

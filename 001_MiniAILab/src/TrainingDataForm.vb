@@ -68,7 +68,11 @@ Friend NotInheritable Class TrainingDataForm
             .SelectionMode = DataGridViewSelectionMode.FullRowSelect
             .MultiSelect = False
             .ColumnHeadersDefaultCellStyle = New DataGridViewCellStyle With {.BackColor = Theme.Field, .ForeColor = Theme.Ink, .Padding = New Padding(8)}
-            .DefaultCellStyle = New DataGridViewCellStyle With {.BackColor = Theme.Surface, .ForeColor = Theme.Ink, .SelectionBackColor = Theme.Field, .SelectionForeColor = Theme.Cyan, .Padding = New Padding(8)}
+            .DefaultCellStyle = New DataGridViewCellStyle With {.BackColor = Theme.Surface, .ForeColor = Theme.Ink, .SelectionBackColor = Theme.Field, .SelectionForeColor = Theme.Cyan, .Padding = New Padding(8, 4, 8, 4)}
+            ' Mono paints cells only with a font of their style's own (Windows takes the form's), and
+            ' it leaves a cell's text out with 8 pixels of padding above and below.
+            .ColumnHeadersDefaultCellStyle.Font = Font
+            .DefaultCellStyle.Font = Font
             .RowTemplate.Height = 36
             .AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.AllCells
             .DefaultCellStyle.WrapMode = DataGridViewTriState.[True]
