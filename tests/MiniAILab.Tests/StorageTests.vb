@@ -23,9 +23,9 @@ Public Class StorageTests
     Public Sub SavedBrainLoadsWithTheSameAnswersAndKeepsABackup()
         Dim session = TrainedDemo()
         Dim settings As New LabSettings With {.LearningRate = 0.05, .EpochsPerRun = 200, .Speed = 3, .QueryWord = "Hund, Auto", .TrainingWord = "Maus", .CategoryText = "Tier"}
-        Dim file = Path.Combine(_folder, "sub", "Gehirn.json")
-        SessionStorage.Save(file, session, settings)
-        Dim loaded = SessionStorage.Load(file)
+        Dim brainPath = Path.Combine(_folder, "sub", "Gehirn.json")
+        SessionStorage.Save(brainPath, session, settings)
+        Dim loaded = SessionStorage.Load(brainPath)
         Assert.Equal(session.Categories, loaded.Session.Categories)
         Assert.Equal(session.Samples.Select(Function(sample) sample.Word & ":" & String.Join("+", sample.Categories)),
                      loaded.Session.Samples.Select(Function(sample) sample.Word & ":" & String.Join("+", sample.Categories)))
@@ -36,12 +36,12 @@ Public Class StorageTests
         Assert.Equal({0.05, 200, 3}, {loaded.Settings.LearningRate, loaded.Settings.EpochsPerRun, loaded.Settings.Speed})
         Assert.Equal({"Hund, Auto", "Maus", "Tier"}, {loaded.Settings.QueryWord, loaded.Settings.TrainingWord, loaded.Settings.CategoryText})
 
-        Dim firstSave = System.IO.File.ReadAllBytes(file)
+        Dim firstSave = File.ReadAllBytes(brainPath)
         session.RemoveSample("Maus")
-        SessionStorage.Save(file, session, settings)
-        Assert.Equal(firstSave, System.IO.File.ReadAllBytes(file & ".bak"))
-        Assert.Equal(15, SessionStorage.Load(file).Session.Samples.Count)
-        Assert.Equal({"Gehirn.json", "Gehirn.json.bak"}, Directory.GetFiles(Path.GetDirectoryName(file)).Select(AddressOf Path.GetFileName).OrderBy(Function(name) name))
+        SessionStorage.Save(brainPath, session, settings)
+        Assert.Equal(firstSave, File.ReadAllBytes(brainPath & ".bak"))
+        Assert.Equal(15, SessionStorage.Load(brainPath).Session.Samples.Count)
+        Assert.Equal({"Gehirn.json", "Gehirn.json.bak"}, Directory.GetFiles(Path.GetDirectoryName(brainPath)).Select(AddressOf Path.GetFileName).OrderBy(Function(name) name))
     End Sub
 
     <Fact>
@@ -52,13 +52,13 @@ Public Class StorageTests
 
         Directory.CreateDirectory(_folder)
         Dim big = Path.Combine(_folder, "gross.json")
-        System.IO.File.WriteAllBytes(big, New Byte(5 * 1024 * 1024) {})
+        File.WriteAllBytes(big, New Byte(5 * 1024 * 1024) {})
         Assert.Throws(Of InvalidDataException)(Function() SessionStorage.Load(big))
         Dim empty = Path.Combine(_folder, "leer.json")
-        System.IO.File.WriteAllText(empty, "")
+        File.WriteAllText(empty, "")
         Assert.Throws(Of InvalidDataException)(Function() SessionStorage.Load(empty))
         Dim broken = Path.Combine(_folder, "kaputt.json")
-        System.IO.File.WriteAllText(broken, "{""FormatVersion"":3,")
+        File.WriteAllText(broken, "{""FormatVersion"":3,")
         Assert.ThrowsAny(Of Runtime.Serialization.SerializationException)(Function() SessionStorage.Load(broken))
     End Sub
 
