@@ -9,4 +9,14 @@ Public Class HelpGuideTests
         Assert.Contains("Hilfe für Einsteiger", guide)
         Assert.DoesNotContain("<script", guide)
     End Sub
+
+    <Fact>
+    Public Sub SchliessenLiesAboveTheGuideBrowser()
+        Using help = DirectCast(Activator.CreateInstance(GetType(MiniAILab.MainForm).Assembly.GetType("MiniAILab.HelpForm", True)), Windows.Forms.Form)
+            Dim browser = help.Controls.OfType(Of Windows.Forms.WebBrowser)().Single()
+            Dim close = help.Controls.OfType(Of Windows.Forms.Button)().Single()
+            Assert.Equal("SCHLIESSEN", close.Text)
+            Assert.True(help.Controls.GetChildIndex(close) < help.Controls.GetChildIndex(browser))
+        End Using
+    End Sub
 End Class
