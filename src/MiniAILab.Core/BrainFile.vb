@@ -165,7 +165,7 @@ Public NotInheritable Class SessionStorage
         If settings.EpochsPerRun < 1 OrElse settings.EpochsPerRun > 100000 OrElse settings.Speed < 0 OrElse
            settings.Speed > LabSettings.RealtimeSpeed Then _
             Throw New InvalidDataException("Ungültige Trainingseinstellungen.")
-        If settings.QueryWord Is Nothing OrElse settings.QueryWord.Length > 4096 OrElse settings.TrainingWord Is Nothing OrElse settings.TrainingWord.Length > 64 OrElse settings.CategoryText Is Nothing OrElse settings.CategoryText.Length > 24 Then _
+        If settings.QueryWord Is Nothing OrElse settings.QueryWord.Length > QueryEngine.MaximumQueryLength OrElse settings.TrainingWord Is Nothing OrElse settings.TrainingWord.Length > 64 OrElse settings.CategoryText Is Nothing OrElse settings.CategoryText.Length > 24 Then _
             Throw New InvalidDataException("Ungültige Eingabefelder.")
     End Sub
 End Class

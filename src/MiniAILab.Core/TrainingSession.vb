@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System.Collections.ObjectModel
 
-''' <summary>Öffentliche Fassade: neue N-zu-1-Topologie mit expandierbarer Kategorieschicht.</summary>
+''' <summary>Öffentliche Fassade: N-zu-1-Topologie mit expandierbarer Kategorieschicht.</summary>
 Public NotInheritable Class TrainingSession
     ''' <summary>
     ''' Restore rejects saved networks whose output layer is larger than this, so this limit also
@@ -88,7 +88,7 @@ Public NotInheritable Class TrainingSession
         Dim index = _categories.FindIndex(Function(item) String.Equals(item, category, StringComparison.OrdinalIgnoreCase))
         If index < 0 Then
             If _categories.Count >= CategoryCapacity Then _
-                Throw New InvalidOperationException($"Alle {CategoryCapacity.ToString()} Kategorieplätze sind belegt. Bitte eine vorhandene Kategorie verwenden oder ein neues Gehirn mit mehr Plätzen anlegen.")
+                Throw New InvalidOperationException($"Alle {CategoryCapacity} Kategorieplätze sind belegt. Bitte eine vorhandene Kategorie verwenden oder ein neues Gehirn mit mehr Plätzen anlegen.")
             index = _categories.Count
             _categories.Add(category)
         End If
@@ -156,8 +156,7 @@ Public NotInheritable Class TrainingSession
         Dim newCategoryCount = _categories.Count
 
         For Each categoryName In categoryNames
-            Dim existingName = categoryName
-            If Not _categories.Exists(Function(item) String.Equals(item, existingName, StringComparison.OrdinalIgnoreCase)) Then _
+            If Not _categories.Exists(Function(item) String.Equals(item, categoryName, StringComparison.OrdinalIgnoreCase)) Then _
                 newCategoryCount += 1
         Next
         If newCategoryCount > CategoryCapacity Then _
