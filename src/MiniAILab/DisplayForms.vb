@@ -96,7 +96,7 @@ Friend NotInheritable Class NewBrainForm
     Public Sub New(Optional ByVal existingCapacity As Integer = 0)
         ' Allowed range is 0 to 98, so Minimum (existing + 1) never exceeds the Maximum of 99 and
         ' at least one larger total stays selectable.
-        If existingCapacity < 0 OrElse existingCapacity >= 99 Then Throw New ArgumentOutOfRangeException(NameOf(existingCapacity))
+        If existingCapacity < 0 OrElse existingCapacity >= Core.TrainingSession.MaximumCategories Then Throw New ArgumentOutOfRangeException(NameOf(existingCapacity))
 
         ' Zero means a new brain; any positive count means enlarging an existing one.
         Dim expanding As Boolean = existingCapacity > 0
@@ -111,13 +111,13 @@ Friend NotInheritable Class NewBrainForm
         Dim question As Label = Theme.MakeLabel(If(expanding, "Mehr Kategorieplätze für dieses Gehirn", "Wie viele Kategorien soll das neue Gehirn haben?"), 13, Theme.Ink)
         question.Dock = DockStyle.None : question.SetBounds(22, 16, 466, 42)
         Me.Controls.Add(question)
-        Dim q As Label = Theme.MakeLabel(If(expanding, $"Bisher {existingCapacity} · neue Gesamtzahl", "Kategorieplätze (1–99)"), 10, Nothing)
-        q.Dock = DockStyle.None : q.SetBounds(22, 72, 235, 34) : Me.Controls.Add(q)
+        Dim capacityLabel As Label = Theme.MakeLabel(If(expanding, $"Bisher {existingCapacity} · neue Gesamtzahl", "Kategorieplätze (1–99)"), 10, Nothing)
+        capacityLabel.Dock = DockStyle.None : capacityLabel.SetBounds(22, 72, 235, 34) : Me.Controls.Add(capacityLabel)
         With _capacity
-            .Minimum = existingCapacity + 1 : .Maximum = 99
+            .Minimum = existingCapacity + 1 : .Maximum = Core.TrainingSession.MaximumCategories
             ' Set after the bounds so it lies within them: default 16, but at least one more than
             ' before, e.g. existing 20 gives 21, existing 0 gives 16.
-            .Value = Math.Max(16, existingCapacity + 1)
+            .Value = Math.Max(Core.TrainingSession.DefaultCategoryCapacity, existingCapacity + 1)
             .Font = Theme.UiFont(14, False) : .BackColor = Theme.Field : .ForeColor = Theme.Ink
             .AccessibleName = "Anzahl der Kategorieplätze"
             .SetBounds(310, 72, 178, 34)

@@ -5,7 +5,7 @@ Public NotInheritable Class MainForm
     ''' <summary>
     ''' A fresh session starts with 16 category slots, the same default NEUES GEHIRN offers.
     ''' </summary>
-    Private _session As New TrainingSession(Nothing, 16)
+    Private _session As New TrainingSession(Nothing, TrainingSession.DefaultCategoryCapacity)
     ReadOnly _encoder As New WordEncoder()
     Private _batchPredictions As New List(Of QueryPrediction)()
     Private _queryActivity As String = "ABFRAGE"
@@ -32,7 +32,7 @@ Public NotInheritable Class MainForm
     Private _windowBounds As Rectangle
 
     Public Sub New()
-        Text = "WELDENOR MINI AI LAB"
+        Text = Theme.AppTitle
         BackColor = Theme.Background
         ForeColor = Theme.Ink
         Font = Theme.UiFont(9.0F, False)
@@ -108,7 +108,7 @@ Public NotInheritable Class MainForm
         closeButton.AccessibleName = "Anwendung schließen"
         AddHandler closeButton.Click, Sub() Close()
 
-        Dim fullScreen As Button = Theme.MakeButton("F11  VOLLbild".ToUpperInvariant(), False)
+        Dim fullScreen As Button = Theme.MakeButton("F11  VOLLBILD", False)
         fullScreen.Dock = DockStyle.None
         fullScreen.Size = New Size(126, 30)
         fullScreen.Anchor = AnchorStyles.Top Or AnchorStyles.Right
@@ -180,7 +180,7 @@ Public NotInheritable Class MainForm
 
     Private Sub PaintHeader(sender As Object, e As PaintEventArgs)
         Dim header As Panel = CType(sender, Panel)
-        Theme.DrawText(e.Graphics, "WELDENOR MINI AI LAB", 25.0F, Theme.Ink, New RectangleF(0, 11, 360, 40), True, StringAlignment.Near)
+        Theme.DrawText(e.Graphics, Theme.AppTitle, 25.0F, Theme.Ink, New RectangleF(0, 11, 360, 40), True, StringAlignment.Near)
         Theme.DrawText(e.Graphics, "Ein echtes neuronales Netz beim Lernen beobachten", 10.0F, Theme.Muted, New RectangleF(1, 52, 470, 25), False, StringAlignment.Near)
         ' The stats text uses the header width beyond 650 px, with at least 200 px kept.
         Dim statsWidth As Integer = Math.Max(200, header.Width - 650)
@@ -234,7 +234,7 @@ Public NotInheritable Class MainForm
         panel.Controls.Add(Theme.MakeLabel("BEGRIFFE · MIT LEERZEICHEN, KOMMA ODER ;", 8.0F, Nothing), 0, 1)
 
         Dim entry As TableLayoutPanel = Theme.MakeGrid({58.0F, 42.0F}, {35.0F})
-        _query.MaxLength = 4096
+        _query.MaxLength = QueryEngine.MaximumQueryLength
         _query.Multiline = True
         ' Multiline still accepts pasted line breaks as term separators, while Enter itself is
         ' handled by QueryKeyDown.
@@ -243,9 +243,9 @@ Public NotInheritable Class MainForm
         entry.Controls.Add(_query, 0, 0)
         entry.Controls.Add(_ask, 1, 0)
         panel.Controls.Add(entry, 0, 2)
-        Dim privacy As Label = Theme.MakeLabel("Das Netz lernt Schreibmuster. Ähnlichkeit garantiert keine richtige Bedeutung.", 9.0F, Nothing)
-        privacy.AutoEllipsis = False
-        panel.Controls.Add(privacy, 0, 4)
+        Dim disclaimer As Label = Theme.MakeLabel("Das Netz lernt Schreibmuster. Ähnlichkeit garantiert keine richtige Bedeutung.", 9.0F, Nothing)
+        disclaimer.AutoEllipsis = False
+        panel.Controls.Add(disclaimer, 0, 4)
         panel.Controls.Add(Theme.MakeLabel("F11: Vollbild umschalten · Esc: Fenstermodus", 8.0F, Nothing), 0, 5)
         Return panel
     End Function
@@ -351,7 +351,7 @@ Public NotInheritable Class MainForm
         For Each value As String In _session.Categories
             _category.Items.Add(value)
         Next
-        _datasetLabel.Text = "02 / TRAINING    " & _session.Samples.Count.ToString("N0") & "/" & (10000).ToString("N0") &
+        _datasetLabel.Text = "02 / TRAINING    " & _session.Samples.Count.ToString("N0") & "/" & TrainingSession.MaximumSamples.ToString("N0") &
                              " WÖRTER · " & _session.Categories.Count.ToString() & "/" & _session.CategoryCapacity.ToString() & " KATEGORIEN"
         _help.Parent.Invalidate()
         ' With no run pending, the goal equals the completed epochs, so progress shows nothing
@@ -376,8 +376,8 @@ Public NotInheritable Class MainForm
     End Function
 
     Private Sub ShowWord(word As String, animate As Boolean, activity As String, Optional keepBatch As Boolean = False)
-        ' Echtzeit (index 3) never animates, regardless of what the caller asked for.
-        animate = animate AndAlso _speed.SelectedIndex <> 3
+        ' Echtzeit never animates, regardless of what the caller asked for.
+        animate = animate AndAlso _speed.SelectedIndex <> LabSettings.RealtimeSpeed
         Dim input() As Double = _encoder.Encode(word)
         Dim output() As Double = _session.Network.Forward(input)
         Dim baseline() As Double = If(_baseline Is Nothing, Nothing, _baseline.Forward(input))
@@ -572,8 +572,7 @@ Public NotInheritable Class MainForm
     End Sub
 
     Private Sub ExpandCategories(sender As Object, e As EventArgs)
-        ' 99 is the largest category capacity.
-        If _running OrElse _session.CategoryCapacity >= 99 Then Return
+        If _running OrElse _session.CategoryCapacity >= TrainingSession.MaximumCategories Then Return
         Dim enteredCategory As String
         Using dialog As New NewBrainForm(_session.CategoryCapacity)
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
@@ -592,12 +591,12 @@ Public NotInheritable Class MainForm
     Private Sub ResetBrain(sender As Object, e As EventArgs)
         ' True only while the timer is ticking, which means training is running and not paused.
         ' Cancelling the dialog restarts the timer in that case only.
-        Dim wasTrainingPaused As Boolean = _trainingTimer.Enabled
+        Dim timerWasRunning As Boolean = _trainingTimer.Enabled
         _trainingTimer.Stop()
         Dim categoryCapacity As Integer
         Using dialog As New NewBrainForm(0)
             If dialog.ShowDialog(Me) <> DialogResult.OK Then
-                If wasTrainingPaused Then _trainingTimer.Start()
+                If timerWasRunning Then _trainingTimer.Start()
                 Return
             End If
             categoryCapacity = dialog.CategoryCapacity
@@ -627,7 +626,7 @@ Public NotInheritable Class MainForm
     End Sub
 
     Private Sub RefreshControls()
-        _expandCategories.Enabled = Not _running AndAlso _session.CategoryCapacity < 99
+        _expandCategories.Enabled = Not _running AndAlso _session.CategoryCapacity < TrainingSession.MaximumCategories
         _add.Enabled = Not _running
         _demo.Enabled = Not _running
         _train.Enabled = Not _running AndAlso _session.Samples.Count > 0
@@ -671,7 +670,7 @@ Public NotInheritable Class MainForm
 
     Private Sub SpeedChanged(sender As Object, e As EventArgs)
         SettingsChanged(sender, e)
-        If _speed.SelectedIndex = 3 Then
+        If _speed.SelectedIndex = LabSettings.RealtimeSpeed Then
             _visualizer.StopAnimation()
             ' Echtzeit never completes an animation, so the prediction is revealed directly.
             _results.RevealPrediction()
@@ -694,7 +693,7 @@ Public NotInheritable Class MainForm
     End Sub
 
     Private Sub SaveClicked(sender As Object, e As EventArgs)
-        Using dialog As New SaveFileDialog With {.Title = "Komplettes Gehirn speichern", .Filter = "WELDENOR MINI AI LAB Gehirn (*.json)|*.json",
+        Using dialog As New SaveFileDialog With {.Title = "Komplettes Gehirn speichern", .Filter = Theme.AppTitle & " Gehirn (*.json)|*.json",
                                                  .DefaultExt = "json", .AddExtension = True, .OverwritePrompt = True, .RestoreDirectory = True,
                                                  .FileName = If(_manualPath, "Mein Gehirn.json")}
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
@@ -720,7 +719,7 @@ Public NotInheritable Class MainForm
     Private Sub LoadClicked(sender As Object, e As EventArgs)
         Using dialog As New OpenFileDialog()
             dialog.Title = "Gespeichertes Gehirn laden"
-            dialog.Filter = "WELDENOR MINI AI LAB Gehirn (*.json;*.bak)|*.json;*.bak|Alle Dateien (*.*)|*.*"
+            dialog.Filter = Theme.AppTitle & " Gehirn (*.json;*.bak)|*.json;*.bak|Alle Dateien (*.*)|*.*"
             dialog.CheckFileExists = True
             dialog.Multiselect = False
             dialog.RestoreDirectory = True

@@ -335,7 +335,7 @@ Friend NotInheritable Class NetworkVisualizer
             End Using
         End Using
         Using nucleus As New SolidBrush(Color.FromArgb(CInt(60 + level * 195), Theme.Ink))
-            g.FillEllipse(nucleus, CSng(x - radius * 0.28F), CSng(y - radius * 0.3F), radius * 0.55F, radius * 0.55F)
+            g.FillEllipse(nucleus, x - radius * 0.28F, y - radius * 0.3F, radius * 0.55F, radius * 0.55F)
         End Using
         If selected Then
             Using selection As New Pen(Theme.Ink, 1)

@@ -88,10 +88,10 @@ Friend NotInheritable Class ResultsPanel
 
             Dim prediction As New QueryPrediction(_word, _probabilities, False)
             Dim matches = prediction.MatchedIndices(_categoryCount)
-            Dim artikel = If(matches.Length = 1, " Kategorie", " Kategorien")
+            Dim categoryNoun = If(matches.Length = 1, " Kategorie", " Kategorien")
             Return If(matches.Length = 0,
                       "Keine Kategorie ab 50 %",
-                      $"{matches.Length}{artikel} ab 50 % (✓)")
+                      $"{matches.Length}{categoryNoun} ab 50 % (✓)")
         End Get
     End Property
 
@@ -185,16 +185,14 @@ Friend NotInheritable Class ResultsPanel
         MyBase.OnPaint(e)
         Dim g = e.Graphics
         g.SmoothingMode = SmoothingMode.AntiAlias
-        ' The 22 px constant also serves as the side margin and, below, as the font size of the
-        ' word and loss.
-        Dim inset = MinimumScoreRowHeight
+        Dim inset = 22.0F
         Dim textWidth = Width - inset * 2
         Dim trainingTop = CSng(Height - TrainingHeight)
 
         ' ---------- RANKING ----------
         Theme.DrawText(g, "ERGEBNIS / MEHRFACHZUORDNUNG", 9, Theme.Muted,
                        New RectangleF(inset, 15, textWidth, 25), True, StringAlignment.Near)
-        Theme.DrawText(g, If(_probabilities Is Nothing, "Keine Abfrage", "» " & _word & " «"), MinimumScoreRowHeight, Theme.Ink,
+        Theme.DrawText(g, If(_probabilities Is Nothing, "Keine Abfrage", "» " & _word & " «"), 22, Theme.Ink,
                        New RectangleF(inset, 43, textWidth, 38), True, StringAlignment.Near)
         Dim matched = If(ScoresVisible,
                          New QueryPrediction(_word, _probabilities, False).MatchedIndices(_categoryCount),
@@ -209,8 +207,7 @@ Friend NotInheritable Class ResultsPanel
         Dim firstScore = _scoreScroll.Value
         If _names.Length > 0 Then
             For score = firstScore To Math.Min(_names.Length - 1, firstScore + _visibleScoreRows - 1)
-                ' 108 must stay equal to ScoreTop, or the rows drift away from the scrollbar.
-                Dim y = 108.0F + (score - firstScore) * rowHeight
+                Dim y = ScoreTop + (score - firstScore) * rowHeight
                 ' Names beyond count are shown only as muted placeholders, with a dash and no bar.
                 Dim filled = score < _categoryCount
                 Dim shown = filled AndAlso ScoresVisible
@@ -238,8 +235,8 @@ Friend NotInheritable Class ResultsPanel
                 ' waiting.
                 If shown AndAlso _before IsNot Nothing Then
                     Using marker As New Pen(Theme.Ink, 1)
-                        Dim aX = inset + textWidth * CSng(_before(score))
-                        g.DrawLine(marker, aX, y + If(compact, 17, 20), aX, y + If(compact, 21, 29))
+                        Dim markerX = inset + textWidth * CSng(_before(score))
+                        g.DrawLine(marker, markerX, y + If(compact, 17, 20), markerX, y + If(compact, 21, 29))
                     End Using
                 End If
             Next
@@ -254,14 +251,14 @@ Friend NotInheritable Class ResultsPanel
                        If(_probabilities IsNot Nothing AndAlso Not _knownWord, "Unbekannt ≠ 0 % · keine gesicherte Zuordnung",
                           If(_before Is Nothing, "Je Kategorie 0–100 % · unabhängig",
                           "Je Kategorie 0–100 % · │ vor dem Training")),
-                       8, Theme.Muted, New RectangleF(inset, trainingTop - 25, textWidth, MinimumScoreRowHeight), False, StringAlignment.Near)
+                       8, Theme.Muted, New RectangleF(inset, trainingTop - 25, textWidth, 22), False, StringAlignment.Near)
         Using line As New Pen(Theme.Line)
             g.DrawLine(line, inset, trainingTop, Width - inset, trainingTop)
         End Using
 
         ' ---------- LEARNING ----------
         Theme.DrawText(g, "TRAINING / BINÄRE CROSS-ENTROPY", 9, Theme.Muted, New RectangleF(inset, trainingTop + 4, textWidth, 24), True, StringAlignment.Near)
-        Theme.DrawText(g, If(_loss Is Nothing, "—", CDbl(_loss).ToString("F4")), MinimumScoreRowHeight, Theme.Ink, New RectangleF(inset, trainingTop + 25, textWidth * 0.48F, 44), True, StringAlignment.Near)
+        Theme.DrawText(g, If(_loss Is Nothing, "—", _loss.Value.ToString("F4")), 22, Theme.Ink, New RectangleF(inset, trainingTop + 25, textWidth * 0.48F, 44), True, StringAlignment.Near)
         Dim lossRect = New RectangleF(inset + textWidth * 0.49F, trainingTop + 33, textWidth * 0.51F, 32)
         DrawLoss(g, lossRect)
         Theme.DrawText(g, $"Epoche {_epoch:N0} / {_targetEpochs:N0}", 10, Theme.Ink, New RectangleF(inset, trainingTop + 70, textWidth, 25),

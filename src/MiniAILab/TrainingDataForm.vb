@@ -37,7 +37,7 @@ Friend NotInheritable Class TrainingDataForm
     Public Sub New(session As TrainingSession, allowDeletion As Boolean)
         _session = session
         _allowDeletion = allowDeletion
-        Text = "WELDENOR MINI AI LAB · Trainingsdaten"
+        Text = Theme.AppTitle & " · Trainingsdaten"
         BackColor = Theme.Background
         ForeColor = Theme.Ink
         Font = Theme.UiFont(10, False)
